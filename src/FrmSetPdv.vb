@@ -28,6 +28,8 @@ Public Class FrmSetPdv
         mPathRootBin = CurDir() & "\"
         strDatFile = mPathRootBin & "\" & Path.GetFileNameWithoutExtension(Application.ExecutablePath) & ".dat"
         ReadDatFile()
+        ' SETPDV_BAKPATH, when set, replaces the backup root (it must end with a path separator).
+        If Environ("SETPDV_BAKPATH") <> "" Then mStrSierraBDBakPath = Environ("SETPDV_BAKPATH")
 
         ' The server saved in the .dat file replaces the host-based default set above.
         TxbSQLSvr.Text = strServerName
@@ -577,6 +579,7 @@ SELECT 0"
         Me.UseWaitCursor = True
         System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
         ' Settings are saved before the file is chosen, even if the dialog is cancelled.
+        strServerName = TxbSQLSvr.Text.Trim
         WriteDatFile()
         If BGWGrabar.IsBusy Or BGWLeer.IsBusy Then
         Else
@@ -585,7 +588,7 @@ SELECT 0"
             Dim tmpYear As String = Date.Now.ToString("yyyy")
 
             Dim openFile As New OpenFileDialog()
-            openFile.InitialDirectory = "C:\SierraBDBak\Pdv\" & tmpYear
+            openFile.InitialDirectory = mStrSierraBDBakPath & tmpYear
             openFile.FileName = ""
             openFile.Filter = "BK files |BK*.zip|all files (*.*)|*.*"
             If openFile.ShowDialog() = DialogResult.OK Then
@@ -909,7 +912,7 @@ SELECT 0"
 
         ' The archive is always written under the year folder of the sale date, whatever folder
         ' the backup was opened from.
-        strNewZipName = "C:\SierraBDBak\Pdv\" & tmpYear & "\BK" & strFecha.ToString("yyyyMMdd") & ".zip"
+        strNewZipName = mStrSierraBDBakPath & tmpYear & "\BK" & strFecha.ToString("yyyyMMdd") & ".zip"
 
         Pb1.Value = 0
         Pb1.Maximum = 100
