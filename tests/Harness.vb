@@ -32,6 +32,9 @@ Module Harness
     ''' <summary>A new working folder holding the .dat file (named after the running exe) for the
     ''' stand-in, and a new backup root.</summary>
     Public Sub NewWorkFolder()
+        For Each frm In Application.OpenForms.OfType(Of FrmSetPdv).ToList()
+            frm.Close()
+        Next
         Dim folder = Path.Combine(Path.GetTempPath(), "setpdv-test-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         ChDir(folder)
@@ -100,13 +103,37 @@ Module Harness
         GetType(FrmSetPdv).GetMethod("TxbInicial_KeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, {frm.TxbInicial, New KeyEventArgs(Keys.Enter)})
     End Sub
 
-    ''' <summary>Runs a query on the stand-in.</summary>
-    Public Function Query(database As String, sql As String) As DataTable
+    ''' <summary>Runs SQL on the stand-in, its values as @p0, @p1, ….</summary>
+    Public Function Query(database As String, sql As String, ParamArray values As Object()) As DataTable
         Dim table As New DataTable
         Using adapter As New SqlDataAdapter(sql, "Server=" & Server & ";uid=sa;pwd=x;database=" & database)
+            For i = 0 To values.Length - 1
+                adapter.SelectCommand.Parameters.AddWithValue("@p" & i, values(i))
+            Next
             adapter.Fill(table)
         End Using
         Return table
+    End Function
+
+    Public Function Attached(database As String) As Boolean
+        Return Query("master", "select name from master.dbo.sysdatabases where name=@p0", database).Rows.Count = 1
+    End Function
+
+    ''' <summary>Folios of the loaded sale by account (PdvCta_Con).</summary>
+    Public Function Folios() As Dictionary(Of Integer, Integer)
+        Return PdvCta.Rows.Cast(Of DataRow).ToDictionary(Function(r) CInt(r("PdvCta_Con")), Function(r) CInt(r("PdvCta_Fol")))
+    End Function
+
+    ''' <summary>The sample sale's accounts in folio order (1201 … 1209); 3, 7 and 11 have folio 0.</summary>
+    Public ReadOnly FolioOrder As Integer() = {2, 4, 1, 6, 5, 8, 10, 9, 12}
+
+    ''' <summary>Opens the window and loads the sample sale of 2025-03-10.</summary>
+    Public Function LoadedForm() As FrmSetPdv
+        NewWorkFolder()
+        Dim frm = OpenForm()
+        LoadSale(frm, MakeBackup("20250310"))
+        Check(frm.LblMsg.Text = "Proceso terminado.", "the sale did not load: " & String.Join(" | ", Messages))
+        Return frm
     End Function
 
     Public Sub Check(condition As Boolean, what As String)

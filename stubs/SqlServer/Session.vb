@@ -289,7 +289,7 @@ Public Class Session
         ' IF EXISTS (… sys.databases …) BEGIN … sp_detach_db / DROP DATABASE … SELECT 1 END ELSE SELECT 0
         Dim detach = Regex.IsMatch(sql, "\bsp_detach_db\b", RegexOptions.IgnoreCase)
         If detach OrElse Regex.IsMatch(sql, "\bDROP\s+DATABASE\b", RegexOptions.IgnoreCase) Then
-            Dim name = If(parameters.ContainsKey("@dbName"), CStr(parameters("@dbName")), Bracketed(sql, "DROP\s+DATABASE"))
+            Dim name = If(parameters.Count > 0, CStr(parameters.Values.First()), Bracketed(sql, "DROP\s+DATABASE"))
             Dim done As New Result With {.Columns = New List(Of Column) From {New Column With {.Name = "", .Type = "int", .Length = 4}}}
             done.Rows.Add({If(Remove(name, Not detach), 1, 0)})
             Return New List(Of Result) From {done}
