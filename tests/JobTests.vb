@@ -28,6 +28,7 @@ Module JobTests
         For Each r As DataRow In PdvCta.Rows
             Check(r("PdvCta_Tot") = r("PdvCta_Sub") + r("PdvCta_Iva"), "total of account " & r("PdvCta_Con"))
         Next
+        Check(PdvCta.Select("PdvCta_Con = 2")(0)("PdvCta_Tot") = 290.58D, "account 2 (250.50 + 40.08) totals " & PdvCta.Select("PdvCta_Con = 2")(0)("PdvCta_Tot"))
         Dim headers = frm.DGVOrders.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).Select(Function(c) c.HeaderText)
         Check(String.Join(",", headers) = "Ptr,Folio,Cuenta,Hora,HPago,Pos,Caj,Total", "grid columns: " & String.Join(",", headers))
         Check(frm.LblFecVta.Text = "Fecha de la Venta: 2025/03/10", frm.LblFecVta.Text)

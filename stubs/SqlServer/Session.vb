@@ -424,7 +424,7 @@ Public Class Session
             Case "float" : w.Write(CByte(8)) : w.Write(CDbl(v))
             Case "decimal"
                 Dim d = Decimal.Round(Convert.ToDecimal(v, Globalization.CultureInfo.InvariantCulture), c.Scale)
-                Dim bits = Decimal.GetBits(Math.Abs(d) * CDec(Math.Pow(10, c.Scale)))
+                Dim bits = Decimal.GetBits(Decimal.Truncate(Math.Abs(d) * CDec(Math.Pow(10, c.Scale))))
                 w.Write(CByte(17)) : w.Write(CByte(If(d < 0, 0, 1)))
                 w.Write(bits(0)) : w.Write(bits(1)) : w.Write(bits(2)) : w.Write(0)
             Case "datetime"
