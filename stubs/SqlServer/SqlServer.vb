@@ -64,10 +64,10 @@ Module SqlServer
             Dim rows = RunSqlite(MasterFile(), "SELECT filename, logname FROM sysdatabases WHERE name = @n", New Dictionary(Of String, Object) From {{"@n", name}})
             If rows.Count = 0 Then Return False
             RunSqlite(MasterFile(), "DELETE FROM sysdatabases WHERE name = @n", New Dictionary(Of String, Object) From {{"@n", name}})
-            If deleteFiles Then
-                File.Delete(CStr(rows(0)(0)))
-                File.Delete(CStr(rows(0)(1)))
-            End If
+            ' A database whose files are already gone is dropped all the same.
+            For Each f In If(deleteFiles, {CStr(rows(0)(0)), CStr(rows(0)(1))}, {})
+                If File.Exists(f) Then File.Delete(f)
+            Next
             Return True
         End SyncLock
     End Function
