@@ -3,7 +3,6 @@
 Public Class Session
     Private ReadOnly client As TcpClient
     Private ReadOnly stream As NetworkStream
-    Private loginDatabase As String = "master"
     Private database As String = "master"
     Private trnConnection As SqliteConnection
     Private trn As SqliteTransaction
@@ -39,11 +38,8 @@ Public Class Session
                 Dim type As Byte
                 Dim message = ReadMessage(type, status)
                 If message Is Nothing Then Exit Do
-                ' A pooled connection that is handed out again comes back to its login database.
-                If (status And &H8) <> 0 Then
-                    database = loginDatabase
-                    EndTransaction(False)
-                End If
+                ' A pooled connection that is handed out again is reset: its transaction ends.
+                If (status And &H8) <> 0 Then EndTransaction(False)
                 Select Case type
                     Case &H12 : PreLogin()
                     Case &H10 : If Not Login(message) Then Exit Do
@@ -53,7 +49,8 @@ Public Class Session
                     Case &H6 : Send(Done(&HFD, &H20, 0))
                 End Select
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
+            ' A broken or unreadable request ends this connection only.
         Finally
             EndTransaction(False)
             client.Close()
@@ -68,7 +65,7 @@ Public Class Session
             Dim header = ReadExact(8)
             If header Is Nothing Then Return Nothing
             type = header(0)
-            status = header(1)
+            status = status Or header(1)
             Dim body = ReadExact(header(2) * 256 + header(3) - 8)
             If body Is Nothing Then Return Nothing
             message.Write(body, 0, body.Length)
@@ -127,19 +124,18 @@ Public Class Session
         Dim ib = BitConverter.ToUInt16(message, 68)
         Dim cch = BitConverter.ToUInt16(message, 70)
         Dim name = Encoding.Unicode.GetString(message, ib, cch * 2)
-        If name <> "" Then loginDatabase = name
-        If DatabaseFile(loginDatabase) Is Nothing Then
+        If name <> "" Then database = name
+        If DatabaseFile(database) Is Nothing Then
             Dim w = New BinaryWriter(New MemoryStream)
-            ErrorToken(w, 4060, 11, "Cannot open database """ & loginDatabase & """ requested by the login. The login failed.")
+            ErrorToken(w, 4060, 11, "Cannot open database """ & database & """ requested by the login. The login failed.")
             ErrorToken(w, 18456, 14, "Login failed for user 'sa'.")
             w.Write(Done(&HFD, &H2, 0))
             Send(Bytes(w))
             Return False
         End If
-        database = loginDatabase
 
         Dim r = New BinaryWriter(New MemoryStream)
-        EnvChange(r, 1, BVarchar(loginDatabase), BVarchar("master"))
+        EnvChange(r, 1, BVarchar(database), BVarchar("master"))
         EnvChange(r, 7, BVarbyte(Collation), BVarbyte({}))
         ' LOGINACK: interface T-SQL, TDS 7.4, program name and version 16.0.
         Dim ack = New BinaryWriter(New MemoryStream)
