@@ -88,14 +88,19 @@ Module Harness
     Public Sub LoadSale(frm As FrmSetPdv, zip As String)
         FileToOpen = zip
         frm.BtnOpenOrder.PerformClick()
-        Pump(Function() Not frm.BGWLeer.IsBusy AndAlso frm.LblMsg.Text.Contains("roceso"))
+        Pump(Function() Not frm.BGWLeer.IsBusy AndAlso Ended(frm))
     End Sub
 
     ''' <summary>Clicks "Grabar venta" and waits for the save to end.</summary>
     Public Sub Save(frm As FrmSetPdv)
         frm.BtnSave.PerformClick()
-        Pump(Function() Not frm.BGWGrabar.IsBusy AndAlso frm.LblMsg.Text.Contains("roceso"))
+        Pump(Function() Not frm.BGWGrabar.IsBusy AndAlso Ended(frm))
     End Sub
+
+    ''' <summary>A load or save has ended when the status line says how.</summary>
+    Private Function Ended(frm As FrmSetPdv) As Boolean
+        Return frm.LblMsg.Text = "Proceso terminado." OrElse frm.LblMsg.Text = "Error en proceso."
+    End Function
 
     ''' <summary>Types a start folio and presses Enter.</summary>
     Public Sub Renumber(frm As FrmSetPdv, start As String)
