@@ -248,19 +248,18 @@ Public Class Session
     ''' <summary>Runs a request and sends its results, or its error.</summary>
     Private Sub Respond(sql As String, parameters As Dictionary(Of String, Object), isRpc As Boolean)
         Dim w = New BinaryWriter(New MemoryStream)
-        Dim doneToken As Byte = If(isRpc, CByte(&HFF), CByte(&HFD))
         Try
-            Dim results = Execute(sql, parameters)
-            For i = 0 To results.Count - 1
-                Dim more = If(isRpc OrElse i < results.Count - 1, 1, 0)
-                WriteResult(w, results(i))
-                Dim count = If(results(i).Columns IsNot Nothing, results(i).Rows.Count, results(i).Count)
-                w.Write(Done(doneToken, CUShort(more Or If(count >= 0, &H10, 0)), Math.Max(count, 0)))
-            Next
+            Dim result = Execute(sql, parameters)
+            If result IsNot Nothing Then
+                WriteResult(w, result)
+                ' Within an RPC the statement ends with DONEINPROC, and more follows.
+                Dim count = If(result.Columns IsNot Nothing, result.Rows.Count, result.Count)
+                w.Write(Done(If(isRpc, CByte(&HFF), CByte(&HFD)), CUShort(If(isRpc, 1, 0) Or If(count >= 0, &H10, 0)), Math.Max(count, 0)))
+            End If
             If isRpc Then
                 w.Write(CByte(&H79)) : w.Write(0)  ' RETURNSTATUS 0
                 w.Write(Done(&HFE, 0, 0))
-            ElseIf results.Count = 0 Then
+            ElseIf result Is Nothing Then
                 w.Write(Done(&HFD, 0, 0))
             End If
         Catch ex As Exception
@@ -275,12 +274,13 @@ Public Class Session
         Return Regex.Match(sql, pattern & "\s*\[((?:[^\]]|\]\])+)\]", RegexOptions.IgnoreCase).Groups(1).Value.Replace("]]", "]")
     End Function
 
-    Private Function Execute(sql As String, parameters As Dictionary(Of String, Object)) As List(Of Result)
+    ''' <summary>Runs one request; Nothing when it gives nothing back.</summary>
+    Private Function Execute(sql As String, parameters As Dictionary(Of String, Object)) As Result
         ' CREATE DATABASE … FOR ATTACH: the files stay where they are.
         If Regex.IsMatch(sql, "\bFOR\s+ATTACH\b", RegexOptions.IgnoreCase) Then
             Dim files = Regex.Matches(sql, "FILENAME\s*=\s*'((?:[^']|'')*)'", RegexOptions.IgnoreCase).Select(Function(f) f.Groups(1).Value.Replace("''", "'").Replace("\", "/")).ToList()
             Attach(Bracketed(sql, "CREATE\s+DATABASE"), files(0), files(1))
-            Return New List(Of Result)
+            Return Nothing
         End If
         ' IF EXISTS (… sys.databases …) BEGIN … sp_detach_db / DROP DATABASE … SELECT 1 END ELSE SELECT 0
         Dim detach = Regex.IsMatch(sql, "\bsp_detach_db\b", RegexOptions.IgnoreCase)
@@ -288,7 +288,7 @@ Public Class Session
             Dim name = If(parameters.Count > 0, CStr(parameters.Values.First()), Bracketed(sql, "DROP\s+DATABASE"))
             Dim done As New Result With {.Columns = New List(Of Column) From {New Column With {.Name = "", .Type = "int", .Length = 4}}}
             done.Rows.Add({If(Remove(name, Not detach), 1, 0)})
-            Return New List(Of Result) From {done}
+            Return done
         End If
 
         ' Everything else runs on the database's SQLite file: the catalog for master.dbo.…,
@@ -297,7 +297,7 @@ Public Class Session
         Dim fmtOnly = Regex.IsMatch(sql, "SET\s+FMTONLY\s+ON", RegexOptions.IgnoreCase)
         sql = Regex.Replace(sql, "SET\s+(FMTONLY|NO_BROWSETABLE)\s+(ON|OFF)\s*;?", "", RegexOptions.IgnoreCase)
         sql = Regex.Replace(sql, "\b(master\.)?dbo\.", "", RegexOptions.IgnoreCase)
-        If sql.Trim() = "" Then Return New List(Of Result)
+        If sql.Trim() = "" Then Return Nothing
 
         Dim con = If(trn IsNot Nothing, trnConnection, Open(target))
         Try
@@ -311,7 +311,7 @@ Public Class Session
                     Dim result As New Result
                     If reader.FieldCount = 0 Then
                         result.Count = reader.RecordsAffected
-                        Return New List(Of Result) From {result}
+                        Return result
                     End If
                     Dim hasRow = reader.Read()
                     Dim schema = reader.GetSchemaTable()
@@ -322,7 +322,7 @@ Public Class Session
                         result.Rows.Add(values)
                         hasRow = reader.Read()
                     End While
-                    Return New List(Of Result) From {result}
+                    Return result
                 End Using
             End Using
         Catch ex As SqliteException
