@@ -219,6 +219,7 @@ Public Class FrmSetPdv
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            resultado = False
         End Try
 
         Return resultado

@@ -34,6 +34,12 @@ Module JobTests
         Check(frm.LblFecVta.Text = "Fecha de la Venta: 2025/03/10", frm.LblFecVta.Text)
         Check(frm.TxbInicial.Text = "1201" AndAlso frm.TxbFinal.Text = "1209" AndAlso frm.TxbTotalFol.Text = "9", "folios " & frm.TxbInicial.Text & " " & frm.TxbFinal.Text & " " & frm.TxbTotalFol.Text)
         Check(frm.BtnMod.Enabled AndAlso Not frm.BtnSave.Enabled, "Modificar not enabled after a load")
+
+        ' A backup whose database has lost its PdvCta table is not shown as loaded.
+        Dim zip = MakeBackup("20250313")
+        Run("bash", "-c ""cd $(mktemp -d) && 7za x '" & zip & "' && sqlite3 bdpdv/BDPdv20250313_Data.MDF 'DROP TABLE PdvCta' && 7za u '" & zip & "' bdpdv""")
+        LoadSale(frm, zip)
+        Check(frm.LblMsg.Text = "Error en proceso." AndAlso Messages.Contains("Error al leer Base de datos"), "load without PdvCta ended with " & frm.LblMsg.Text & " " & String.Join(" | ", Messages))
     End Sub
 
     Public Sub NewFolioInicialRenumbersTheAccounts()
