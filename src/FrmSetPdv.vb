@@ -538,7 +538,8 @@ SELECT 0"
             mExitCode = objProceso.ExitCode
             objProceso.Close()
 
-            _7zUn7z = True
+            'Resultado segun codigo de salida.
+            _7zUn7z = (mExitCode = 0 Or mExitCode = 1)
 
         Catch ex As Exception
             WriteErrLog("Error Zip: " & ex.Message)
