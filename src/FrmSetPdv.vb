@@ -578,8 +578,6 @@ SELECT 0"
         End Try
     End Sub
     Private Sub BtnOpenOrder_Click(sender As Object, e As EventArgs) Handles BtnOpenOrder.Click
-        Me.UseWaitCursor = True
-        System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
         ' Settings are saved before the file is chosen, even if the dialog is cancelled.
         strServerName = TxbSQLSvr.Text.Trim
         WriteDatFile()
@@ -594,6 +592,9 @@ SELECT 0"
             openFile.FileName = ""
             openFile.Filter = "BK files |BK*.zip|all files (*.*)|*.*"
             If openFile.ShowDialog() = DialogResult.OK Then
+                ' The wait cursor is set only when a load starts, because only its end resets it.
+                Me.UseWaitCursor = True
+                System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
                 strBKFilePath = openFile.FileName
                 LeerVenta()
             End If
