@@ -64,19 +64,21 @@ Module vars
                 outfile.Close()
             End Using
         Catch ex As Exception
+            MsgBox(strDatFile & vbCrLf & vbCrLf & ex.Message)
         End Try
     End Sub
     Public Sub ReadDatFile()
         If (System.IO.File.Exists(strDatFile)) Then
             Try
                 Dim arrFileLines = File.ReadAllLines(strDatFile)
-                ' An empty first line falls back to the bare host name. A file with no lines
-                ' throws here and leaves strServerName unchanged.
+                ' An empty file or first line falls back to the bare host name.
+                If (arrFileLines.Length = 0) Then arrFileLines = {String.Empty}
                 If (arrFileLines(0) = String.Empty) Then
                     arrFileLines(0) = Dns.GetHostName().ToString()
                 End If
                 strServerName = arrFileLines(0)
             Catch ex As Exception
+                MsgBox(strDatFile & vbCrLf & vbCrLf & ex.Message)
             End Try
         Else
             Try
@@ -90,6 +92,7 @@ Module vars
                 ' If the write throws, the catch skips this call.
                 ReadDatFile()
             Catch ex As Exception
+                MsgBox(strDatFile & vbCrLf & vbCrLf & ex.Message)
             End Try
         End If
     End Sub
