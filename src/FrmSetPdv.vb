@@ -20,7 +20,7 @@ Public Class FrmSetPdv
     Private listAttachedDB As New List(Of String)
     Private intFolioPdv As Integer
 
-    Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub FrmSetPdv_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         TxbSQLSvr.Text = System.Net.Dns.GetHostName & "\SQLEXPRESS,1433"
 
         ' tmpBD, the 7-Zip executable and the .dat file are resolved against the working directory
@@ -1313,7 +1313,7 @@ WHERE  PdvCta_Con    = @Ptr;
         BtnCancel.Enabled = True
         ChkPdv.Enabled = True
     End Sub
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles BtnCancel.Click
+    Private Sub BtnCancel_Click(sender As Object, e As EventArgs) Handles BtnCancel.Click
         ' The DataTable keeps no copy of the loaded folios, so Cancel renumbers from intMin, the
         ' lowest loaded folio, through ProcesarRango.
         TxbInicial.Text = CStr(intMin)
