@@ -83,7 +83,7 @@ Public Class FrmSetPdv
 
             ' Every "BK" in the name is removed, not only the prefix.
             strFecha = strFecha.Replace("BK", "")
-            strDBName = "BDPdv" & strFecha & ""
+            strDBName = "BDPdv" & strFecha
             intBar = 0
             strMsg = "Separando BD anterior."
             ' The ProgressChanged handlers ignore the percentage and show intBar and strMsg, so
@@ -201,7 +201,6 @@ Public Class FrmSetPdv
                         WriteErrLog(strMsg & " - " & ex.Message)
                         MsgBox(strMsg & vbCrLf & vbCrLf & ex.Message)
                     End Try
-                Else
                 End If
 
 
@@ -246,16 +245,8 @@ Public Class FrmSetPdv
             objSumFol = PdvCta.Compute("COUNT(PdvCta_Fol)", "PdvCta_Fol <> 0")
             If IsDBNull(objSumFol) Then intTotFol = 0 Else intTotFol = CInt(objSumFol)
         End If
-
-        If BGWGrabar.IsBusy Or BGWLeer.IsBusy Then
-        Else
-
-        End If
-
-
     End Sub
     Public Function SQLCmdDrop(dbName As String) As Boolean
-        Dim strMsgError = ""
         Dim bolResultado As Boolean
 
         Dim connString As String
@@ -304,7 +295,6 @@ Public Class FrmSetPdv
     End Function
     Public Function SQLCmdAttach(dbName As String) As Boolean
         Try
-            Dim strMsgError = ""
             Dim bdCmd As String
             Dim connString As String
             Dim strFileNameDataMDF As String
@@ -365,7 +355,6 @@ Public Class FrmSetPdv
         Return SQLCmdAttach
     End Function
     Public Function SQLCmdDetach(dbName As String) As Boolean
-        Dim strMsgError = ""
         Dim bdCmd As String
         Dim connString As String
 
@@ -393,7 +382,6 @@ SELECT 0"
                 End Using
                 Conn.Close()
             End Using
-            SQLCmdDetach = True
 
             If exist = 1 Then
                 SQLCmdDetach = True
@@ -556,20 +544,17 @@ SELECT 0"
 
             ' Each embedded resource is written next to the program once, with every underscore in
             ' its key turned into a dot. Files that already exist are left untouched.
-            For Each DictItm In My.Resources.ResourceManager.GetResourceSet(Globalization.CultureInfo.CurrentCulture, True, True).OfType(Of Object)()
-                strFileName = DictItm.Key.ToString
+            For Each DictItm In My.Resources.ResourceManager.GetResourceSet(Globalization.CultureInfo.CurrentCulture, True, True)
                 strFileName = DictItm.Key.ToString.Replace("_", ".")
 
                 If Not File.Exists(CurDir() & "\" & strFileName) Then
                     File.WriteAllBytes(CurDir() & "\" & strFileName, CType(DictItm.Value, Byte()))
                     mlstResourceFiles.Add(CurDir() & "\" & strFileName)
-                Else
                 End If
 
                 Try
                     If Not File.Exists(mPathRootBin & strFileName) Then
                         File.Copy(CurDir() & "\" & strFileName, mPathRootBin & strFileName, False)
-                    Else
                     End If
                 Catch ex As Exception
                 End Try
@@ -899,8 +884,7 @@ SELECT 0"
         strFolderBK = System.IO.Path.GetDirectoryName(strBKFilePath)
         strNameBk = System.IO.Path.GetFileName(strBKFilePath)
         strFolderBK += "\Original_SetPdv"
-        Dim cadenaFechaHora = File.GetLastWriteTime(strBKFilePath).ToString("yyyyMMdd_HHmmss")
-        cadenaFechaHora = DateTime.Now.ToString("yyyyMMdd_HHmmss")
+        Dim cadenaFechaHora = DateTime.Now.ToString("yyyyMMdd_HHmmss")
         strFileNameBk = strFolderBK & "\" & System.IO.Path.GetFileNameWithoutExtension(strBKFilePath) & System.IO.Path.GetExtension(strBKFilePath)
         ' The time-stamped name is used only when a plain-named original already exists in the
         ' backup folder.
@@ -909,13 +893,12 @@ SELECT 0"
         ' The database and archive names come from mDtFecVta, the sale date in PdvPrm, not from
         ' the file that was opened. Saving works only when they match the name CargaVenta attached
         ' from the file name.
-        Dim strFecha = mDtFecVta
-        strDbNameNew = "BDPdv" & strFecha.ToString("yyyyMMdd")
-        Dim tmpYear = strFecha.ToString("yyyy")
+        strDbNameNew = "BDPdv" & mDtFecVta.ToString("yyyyMMdd")
+        Dim tmpYear = mDtFecVta.ToString("yyyy")
 
         ' The archive is always written under the year folder of the sale date, whatever folder
         ' the backup was opened from.
-        strNewZipName = mStrSierraBDBakPath & tmpYear & "\BK" & strFecha.ToString("yyyyMMdd") & ".zip"
+        strNewZipName = mStrSierraBDBakPath & tmpYear & "\BK" & mDtFecVta.ToString("yyyyMMdd") & ".zip"
 
         Pb1.Value = 0
         Pb1.Maximum = 100
@@ -932,7 +915,6 @@ SELECT 0"
         End If
     End Sub
     Public Function RenameDBFiles(dbName As String, dbNewName As String, pathFiles As String)
-        Dim bdCmd As String
         Dim resultado As Boolean = False
         Dim strOldFileNameDataMDF As String
         Dim strOldFileNameLogLDF As String
@@ -966,7 +948,6 @@ SELECT 0"
     End Function
     Public Function ModificaRegistros(strDb As String) As Boolean
         ' ---- Validaciones previas -----------------------------------------
-        Dim strMsgError As String = ""
         Dim bolResultado As Boolean = False
 
         If PdvCta Is Nothing OrElse PdvCta.Rows.Count = 0 Then
@@ -1074,9 +1055,7 @@ WHERE  PdvCta_Con    = @Ptr;
                                 Case 2
                                     strMsg = "Ya existen cuentas cobradas en la venta del dia de hoy. Ultimo folio: " & iLastFolio & "." & vbCrLf & vbCrLf & "No se modifico folio en BdPdv."
                                     bolResult = False
-                                Case Else
                             End Select
-                        Else
                         End If
                     End Using
                 End Using
@@ -1092,7 +1071,6 @@ WHERE  PdvCta_Con    = @Ptr;
     Public Function SaveFolToBDPdv(intFolio As Integer) As Boolean
         Dim bolResult As Boolean = False
         Dim bdCmd As String = ""
-        bdCmd = String.Empty
 
         Try
 
@@ -1106,7 +1084,6 @@ WHERE  PdvCta_Con    = @Ptr;
                 bdCmd = "UPDATE PdvFol SET PdvFol_FolSat = @PdvFol_FolSat"
 
                 Using Cmd As New SqlCommand(bdCmd, Conn)
-                    Cmd.Connection = Conn
                     Cmd.Parameters.AddWithValue("@PdvFol_FolSat", intFolio)
                     Cmd.ExecuteNonQuery()
                 End Using

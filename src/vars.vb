@@ -74,7 +74,7 @@ Module vars
                 ' An empty file or first line falls back to the bare host name.
                 If (arrFileLines.Length = 0) Then arrFileLines = {String.Empty}
                 If (arrFileLines(0) = String.Empty) Then
-                    arrFileLines(0) = Dns.GetHostName().ToString()
+                    arrFileLines(0) = Dns.GetHostName()
                 End If
                 strServerName = arrFileLines(0)
             Catch ex As Exception
@@ -84,7 +84,7 @@ Module vars
             Try
                 Using outfile As New StreamWriter(strDatFile, False)
                     ' For host "pos1" this writes "POS1\SQLEXPRESS,1433".
-                    outfile.WriteLine(Dns.GetHostName().ToString().ToUpper() & "\SQLEXPRESS,1433")
+                    outfile.WriteLine(Dns.GetHostName().ToUpper() & "\SQLEXPRESS,1433")
                     outfile.Flush()
                     outfile.Close()
                 End Using
