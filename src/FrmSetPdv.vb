@@ -329,7 +329,7 @@ Public Class FrmSetPdv
                         (FILENAME = '" & strFileNameLogLDF.Replace("'", "''") & "')
                         FOR ATTACH
 
-                        -- 5 - Switch owner to system admin
+                        -- Switch owner to system admin
                         ALTER AUTHORIZATION ON DATABASE::[" & dbName.Replace("]", "]]") & "] TO SA"
 
             Try
@@ -793,7 +793,7 @@ SELECT 0"
             Exit Sub
         End If
 
-        ' ✅ Si no hay datos cargados, salir sin mostrar alerta innecesaria
+        ' Si no hay datos cargados, salir sin mostrar alerta innecesaria
         If PdvCta Is Nothing OrElse PdvCta.Rows.Count = 0 Then
             Exit Sub
         End If
@@ -804,13 +804,13 @@ SELECT 0"
             Exit Sub
         End If
 
-        ' 🔒 Validar rango explícito 1 - 999999
+        ' Validar rango explícito 1 - 999999
         If folioInicio < 1 OrElse folioInicio > 999999 Then
             MessageBox.Show("El folio inicial debe estar entre 1 y 999999.", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Exit Sub
         End If
 
-        ' ✅ Obtener total de folios si es necesario
+        ' Obtener total de folios si es necesario
         If intTotFol <= 0 Then
             Dim objSumFol As Object = PdvCta.Compute("COUNT(PdvCta_Fol)", "PdvCta_Fol <> 0")
             intTotFol = If(IsDBNull(objSumFol), 0, CInt(objSumFol))
@@ -821,13 +821,13 @@ SELECT 0"
             End If
         End If
 
-        ' 🚫 Verificar si el total de folios a procesar excede el máximo de 6 dígitos
+        ' Verificar si el total de folios a procesar excede el máximo de 6 dígitos
         If intTotFol > 999999 Then
             MessageBox.Show("Hay más folios que el máximo de 6 dígitos permite (999999).", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
         End If
 
-        ' 🔁 Folio final circular
+        ' Folio final circular
         Dim folioFinal As Integer = ((folioInicio - 1 + intTotFol - 1) Mod 999999) + 1
         TxbFinal.Text = folioFinal.ToString()
 
@@ -1328,10 +1328,10 @@ WHERE  PdvCta_Con    = @Ptr;
     Private Sub ProcesarRangov2()
         If String.IsNullOrWhiteSpace(TxbInicial.Text) Then
             TxbFinal.Clear()
-            Exit Sub ' 🔹 Sale si no hay dato en el campo inicial
+            Exit Sub ' Sale si no hay dato en el campo inicial
         End If
 
-        ' ✅ Si no hay datos cargados, salir sin mostrar alerta innecesaria
+        ' Si no hay datos cargados, salir sin mostrar alerta innecesaria
         If PdvCta Is Nothing OrElse PdvCta.Rows.Count = 0 Then
             Exit Sub
         End If
@@ -1342,7 +1342,7 @@ WHERE  PdvCta_Con    = @Ptr;
             Exit Sub
         End If
 
-        ' ✅ Obtener total de folios si es necesario
+        ' Obtener total de folios si es necesario
         If intTotFol <= 0 Then
             Dim objSumFol As Object = PdvCta.Compute("COUNT(PdvCta_Fol)", "PdvCta_Fol <> 0")
             intTotFol = If(IsDBNull(objSumFol), 0, CInt(objSumFol))
@@ -1353,18 +1353,18 @@ WHERE  PdvCta_Con    = @Ptr;
             End If
         End If
 
-        ' 🔁 Folio final: incremento
+        ' Folio final: incremento
         Dim folioFinal As Integer = folioInicio + intTotFol - 1
         TxbFinal.Text = folioFinal.ToString()
 
-        ' 🔄 Actualizar DataTable con secuencia de folios e incluir PdvCta_FolTxt
+        ' Actualizar DataTable con secuencia de folios e incluir PdvCta_FolTxt
         Dim contador As Integer = 0
         For Each drow As DataRow In PdvCta.Rows
             Dim folioActual As Integer = If(IsDBNull(drow.Item("PdvCta_Fol")), 0, CInt(drow.Item("PdvCta_Fol")))
             If folioActual > 0 Then
                 Dim nuevoFolio As Integer = folioInicio + contador
                 drow.Item("PdvCta_Fol") = nuevoFolio
-                drow.Item("PdvCta_FolTxt") = nuevoFolio.ToString("000000") ' 🔸 Formato 6 dígitos con ceros a la izquierda
+                drow.Item("PdvCta_FolTxt") = nuevoFolio.ToString("000000") ' Formato 6 dígitos con ceros a la izquierda
                 contador += 1
             End If
         Next

@@ -1,4 +1,4 @@
-' One test a job of JOBS.md, through the window as the program creates it.
+' One test a job, through the window as the program creates it.
 Module JobTests
     Public Sub StartMakesTheDatFileAndUnpacksTheArchiver()
         NewWorkFolder()
